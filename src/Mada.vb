@@ -319,9 +319,9 @@ Public Class Mada
                         IniPath = ""
                     End If
                 End If
-                If IniPath <> "" Then
-                    ini = New INIDatei(IniPath)
-                End If
+            End If
+            If IniPath <> "" Then
+                ini = New INIDatei(IniPath)
             End If
         End If
         Err.Clear()
@@ -858,6 +858,7 @@ Public Class Mada
                                     If result <> "" Then
                                         'save the used com port!
                                         _LastUsedComPort = usedCOMPort
+                                        OpenIni()
                                         ini.WertSchreiben("Mada", "LastUsedComPort", CStr(_LastUsedComPort))
                                     End If
                                 Else
