@@ -8,7 +8,7 @@ Public MustInherit Class UserPassTest
     Protected ReadOnly IniPath As String = IO.Path.Combine(IO.Path.GetDirectoryName(GetType(Mada).Assembly.Location), "UserPass.ini")
     Private ReadOnly Original As String = IO.File.ReadAllText(IniPath)
 
-    Public Sub Dispose() Implements IDisposable.Dispose
+    Public Overridable Sub Dispose() Implements IDisposable.Dispose
         IO.File.WriteAllText(IniPath, Original)
     End Sub
 End Class
