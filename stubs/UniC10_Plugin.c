@@ -11,6 +11,7 @@
  * Strings both ways are UTF-16; each string handed back is allocated here and released by
  * FreeWideChar.
  */
+#include <iconv.h>
 #include <stdint.h>
 #include <stdio.h>
 #include <stdlib.h>
@@ -21,59 +22,30 @@ typedef uint16_t wchar16;
 static int connected_port = -1; /* port of the connected reader, -1 when none is connected */
 static int definition_loaded = 0;
 
+/* Converts n bytes from one encoding to the other into a new string that ends in a NUL. */
+static void *convert(const char *to, const char *from, const void *in, size_t n)
+{
+    size_t left = 2 * n;
+    char *out = calloc(1, left + 2), *o = out, *i = (char *)in;
+    iconv_t cd = iconv_open(to, from);
+    iconv(cd, &i, &n, &o, &left);
+    iconv_close(cd);
+    return out;
+}
+
 /* UTF-16 from the caller to a new UTF-8 string. */
 static char *to_utf8(const wchar16 *s)
 {
-    size_t n = 0, i = 0;
+    size_t n = 0;
     while (s[n])
         n++;
-    char *out = malloc(n * 3 + 1);
-    for (size_t k = 0; k < n; k++) {
-        uint32_t c = s[k];
-        if (c >= 0xD800 && c < 0xDC00 && k + 1 < n && s[k + 1] >= 0xDC00 && s[k + 1] < 0xE000)
-            c = 0x10000 + ((c - 0xD800) << 10) + (s[++k] - 0xDC00);
-        if (c < 0x80) {
-            out[i++] = (char)c;
-        } else if (c < 0x800) {
-            out[i++] = (char)(0xC0 | c >> 6);
-            out[i++] = (char)(0x80 | (c & 0x3F));
-        } else if (c < 0x10000) {
-            out[i++] = (char)(0xE0 | c >> 12);
-            out[i++] = (char)(0x80 | (c >> 6 & 0x3F));
-            out[i++] = (char)(0x80 | (c & 0x3F));
-        } else {
-            out[i++] = (char)(0xF0 | c >> 18);
-            out[i++] = (char)(0x80 | (c >> 12 & 0x3F));
-            out[i++] = (char)(0x80 | (c >> 6 & 0x3F));
-            out[i++] = (char)(0x80 | (c & 0x3F));
-        }
-    }
-    out[i] = 0;
-    return out;
+    return convert("UTF-8", "UTF-16LE", s, n * sizeof(wchar16));
 }
 
 /* UTF-8 to a new UTF-16 string for the caller. */
 static wchar16 *to_utf16(const char *s)
 {
-    const unsigned char *p = (const unsigned char *)s;
-    wchar16 *out = malloc((strlen(s) + 1) * sizeof(wchar16));
-    size_t i = 0;
-    while (*p) {
-        uint32_t c = *p++;
-        int more = c >= 0xF0 ? 3 : c >= 0xE0 ? 2 : c >= 0xC0 ? 1 : 0;
-        if (more)
-            c &= 0x3F >> more;
-        for (; more > 0 && (*p & 0xC0) == 0x80; more--)
-            c = c << 6 | (*p++ & 0x3F);
-        if (c >= 0x10000) {
-            out[i++] = (wchar16)(0xD800 + ((c - 0x10000) >> 10));
-            out[i++] = (wchar16)(0xDC00 + ((c - 0x10000) & 0x3FF));
-        } else {
-            out[i++] = (wchar16)c;
-        }
-    }
-    out[i] = 0;
-    return out;
+    return convert("UTF-16LE", "UTF-8", s, strlen(s));
 }
 
 /*
