@@ -235,6 +235,8 @@ Public Class Mada
             UseReaderName = _useReader
         End Get
         Set(ByVal Value As String)
+            'no errors
+            On Error Resume Next
             Value = Trim(Value)
             _useReader = Value
             OpenIni()

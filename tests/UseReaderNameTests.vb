@@ -32,4 +32,13 @@ Public Class UseReaderNameTests
         Assert.Equal("", New Mada().UseReaderName)
         Assert.Equal({"[Mada]", "LastUsedComPort=3", "ReaderName=none"}, IO.File.ReadAllLines(IniPath))
     End Sub
+
+    <Fact>
+    Public Sub SettingAReaderWithoutTheSettingsFileRaisesNoError()
+        IO.File.Delete(IniPath)
+        Dim mada As New Mada()
+        mada.UseReaderName = "Desk 1"
+
+        Assert.Equal("Desk 1", mada.UseReaderName)
+    End Sub
 End Class
