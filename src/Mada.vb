@@ -268,11 +268,6 @@ Public Class Mada
                 test = GetDLLVersion()
                 DLLVersionSTR = Marshal.PtrToStringUni(test)
                 FreeWideChar(test)
-                If Err.Number = 0 Then
-                    If Trim(DLLVersionSTR) <> "" Then
-                        DLLVersionSTR = DLLVersionSTR
-                    End If
-                End If
             End If
             MadaVersion = DLLVersionSTR
 
@@ -424,7 +419,6 @@ Public Class Mada
             tmpRV = GetConnectedComPort(comport)
             If tmpRV = 0 And Err.Number = 0 Then
                 usedCOMPort = comport
-                usedCOMPort = comport
                 Exit Property
             End If
             If Err.Number <> 0 Then
@@ -434,7 +428,6 @@ Public Class Mada
                     End If
                 End If
             End If
-            usedCOMPort = -1
             usedCOMPort = -1
         End Get
     End Property
