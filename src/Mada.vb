@@ -260,14 +260,14 @@ Public Class Mada
         Get
             'no errors
             On Error Resume Next
-            Dim test As IntPtr
+            Dim tmpVerP As IntPtr
             If Trim(DLLVersionSTR) = "" Then
                 Err.Clear()
                 ' The returned pointer is copied into a managed string before FreeWideChar
                 ' releases it.
-                test = GetDLLVersion()
-                DLLVersionSTR = Marshal.PtrToStringUni(test)
-                FreeWideChar(test)
+                tmpVerP = GetDLLVersion()
+                DLLVersionSTR = Marshal.PtrToStringUni(tmpVerP)
+                FreeWideChar(tmpVerP)
             End If
             MadaVersion = DLLVersionSTR
 
@@ -528,17 +528,17 @@ Public Class Mada
         pbCoding = 0
         ' Forward slashes in the path are replaced with Chr(2) before the path is marshalled. For
         ' example, "C:/x/y.xml" is sent as "C:", Chr(2), "x", Chr(2), "y.xml".
-        Dim param2 As IntPtr = Marshal.StringToHGlobalUni(edXMLFileName.Replace("/", Chr(2)))
+        Dim xmlFilePtr As IntPtr = Marshal.StringToHGlobalUni(edXMLFileName.Replace("/", Chr(2)))
         Dim evtProc As IntPtr = IntPtr.Zero
         Dim parent As IntPtr = IntPtr.Zero
         Dim nSteps As Integer = 0
         Dim hasChipNo As Byte = 0
+        Dim maxCardID As IntPtr = IntPtr.Zero
         Dim varData As IntPtr = IntPtr.Zero
-        Dim data As IntPtr = IntPtr.Zero
         Dim execute As Boolean = False
         Dim cbxCustomChipNo As Boolean = False
         Dim cbxCustomExtData As Boolean = False
-        Dim edMaxVal_chian As String = ""
+        Dim edMaxVal As String = ""
         Dim edVarData As String = ""
         Dim edXMLFileTrans As String = ""
         Dim edTranspType As String = ""
@@ -555,31 +555,29 @@ Public Class Mada
             Err.Clear()
         End If
         If Trim(edXMLFileName) <> "" Then
-            ' Binds to the seven-argument plugin declaration. The local varData receives the
-            ' plugin's maxCardID output, and the local data receives the plugin's varData output.
-            ' Keep that mapping in mind when changing the decoding below.
-            Dim del As Integer = PrepareCoding(param2, evtProc, parent, nSteps, hasChipNo, varData, data)
-            If del = 0 Then
+            ' Binds to the seven-argument plugin declaration.
+            Dim tmpRV As Integer = PrepareCoding(xmlFilePtr, evtProc, parent, nSteps, hasChipNo, maxCardID, varData)
+            If tmpRV = 0 Then
                 ' A value of 1 means the commission carries a card ID. The plugin's maximum ID is
                 ' then formatted as "(MAX: n)".
                 If hasChipNo = 1 Then
                     execute = True
                     cbxCustomChipNo = True
                     cbxCustomExtData = True
-                    edMaxVal_chian = "(MAX: " + Marshal.PtrToStringUni(varData) + ")"
+                    edMaxVal = "(MAX: " + Marshal.PtrToStringUni(maxCardID) + ")"
                 Else
                     execute = False
                     cbxCustomChipNo = False
                     cbxCustomExtData = False
                 End If
-                edVarData = Marshal.PtrToStringUni(data)
+                edVarData = Marshal.PtrToStringUni(varData)
                 lblAbbrevation = "OK"
                 result = True
             Else
                 ' Known failure codes 1 to 11 get a specific text, and any other non-zero code
                 ' becomes "Not OK.". The text is recorded with a prefix: code 2, for example,
                 ' gives "Error in PrepareCoding: No reader connected.".
-                Select Case del
+                Select Case tmpRV
                     Case 1
                         lblAbbrevation = "File not found."
                     Case 2
@@ -611,9 +609,9 @@ Public Class Mada
             End If
             ' All three buffers are released after the plugin call, on success and on failure
             ' alike.
-            Marshal.FreeHGlobal(param2)
+            Marshal.FreeHGlobal(xmlFilePtr)
+            FreeWideChar(maxCardID)
             FreeWideChar(varData)
-            FreeWideChar(data)
         Else
             If Trim(_LastError) = "" Then
                 _LastError = "No XML File defined"
