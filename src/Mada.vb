@@ -220,7 +220,7 @@ Public Class Mada
             On Error Resume Next
             If Trim(_useReader) = "" Then
                 OpenIni()
-                _useReader = CStr(ini.WertLesen("Mada", "ReaderName", "", 1024))
+                _useReader = ini.WertLesen("Mada", "ReaderName", "", 1024)
                 ' A missing or empty key gets "none" written, so the file always records an
                 ' explicit choice after the first read.
                 If Trim(_useReader) = "" Then
