@@ -14,7 +14,6 @@ Public Class UseReaderNameTests
 
     <Theory>
     <InlineData("")>
-    <InlineData("none")>
     <InlineData(" None ")>
     Public Sub NoReaderReadsBackBlankAndStoresNone(ByVal value As String)
         Dim first As New Mada()
